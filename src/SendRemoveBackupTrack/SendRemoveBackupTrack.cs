@@ -366,7 +366,7 @@ namespace EposComms
             var szBase = Path.GetFullPath(szFolder);
             // A trailing separator is added so that a sibling such as "TrackMasterBackupOld" does
             // not match the prefix "TrackMasterBackup".
-            if (!szBase.EndsWith(Path.DirectorySeparatorChar))
+            if (!szBase.EndsWith(Path.DirectorySeparatorChar.ToString()))
             {
                 szBase += Path.DirectorySeparatorChar;
             }
