@@ -49,15 +49,35 @@ Public MustInherit Class Tills
         End Try
     End Function
 
-    Protected Function Count(szAppPath As String, szWhere As String) As Integer
-        cGlobal.gblDatabaseFile = szAppPath & "Epos.db"
-        Dim objRec As New cRecordset
-        Try
-            objRec.Open("Select Count(*) As N From TrackingMaster Where " & szWhere, True)
-            Return CInt(objRec.StringValue("N"))
-        Finally
-            cGlobal.gblDatabaseFile = m_szAppPath & "Epos.db"
-        End Try
+    ''' <summary>
+    ''' The TrackingMaster rows of the till at szAppPath as "name IsBackup LocalTrack", read on a
+    ''' connection of its own, so a job running in this process keeps this till's database.
+    ''' </summary>
+    Protected Shared Function Tracks(szAppPath As String) As String()
+        Dim arrRows As New List(Of String)
+        Using objConn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & szAppPath & "Epos.db"), objCmd As New Mono.Data.Sqlite.SqliteCommand("Select * From TrackingMaster Order By TrackFileName", objConn)
+            objConn.Open()
+            Using objReader As Mono.Data.Sqlite.SqliteDataReader = objCmd.ExecuteReader()
+                Do While objReader.Read()
+                    arrRows.Add(objReader("TrackFileName") & " " & objReader("IsBackup") & " " & objReader("LocalTrack"))
+                Loop
+            End Using
+        End Using
+        Return arrRows.ToArray()
+    End Function
+
+    Protected Sub AddTrack(szAppPath As String, szFolder As String, szName As String, iIsBackup As Integer, iLocalTrack As Integer)
+        Execute(szAppPath, "Insert Into TrackingMaster (TrackFileName, IsBackup, LocalTrack, TimeLastStored) Values (@p0, @p1, @p2, @p3)", szName, iIsBackup, iLocalTrack, "2026-12-01 10:00:00")
+        If szFolder IsNot Nothing Then WriteTrack(szAppPath, szFolder, szName)
+    End Sub
+
+    Protected Shared Sub WriteTrack(szAppPath As String, szFolder As String, szName As String)
+        Directory.CreateDirectory(szAppPath & szFolder)
+        File.WriteAllText(TrackFile(szAppPath, szFolder, szName), "track " & szName)
+    End Sub
+
+    Protected Shared Function TrackFile(szAppPath As String, szFolder As String, szName As String) As String
+        Return Path.Combine(szAppPath, szFolder, szName & ".Bin")
     End Function
 
     Private Const ECRCOLUMNS = "(EcrNo, Description, IPAddress, BroadcastAddress, VLan, OnLine, Platform, IsMaster, EcrLocation, LicenceNo) Values (@p0, @p1, @p2, @p3, @p4, @p5, 0, @p6, @p7, @p8)"
