@@ -1,0 +1,4 @@
+INSERT INTO TerminalConfig VALUES (1, 'Till 1', '127.0.0.1', '127.255.255.255', 0, 1, 0, 1, 1, 1001);
+INSERT INTO IRC VALUES (2, 'Till 2', '127.0.0.2', '127.255.255.255', 0, 1, 0, 0, 1, 1002);
+INSERT INTO IRC VALUES (3, 'Till 3', '127.0.0.3', '127.255.255.255', 0, 1, 0, 0, 1, 1003);
+INSERT INTO TrackingMaster VALUES ('T1', 0, 0, '2026-12-14 09:00:00');
