@@ -182,8 +182,8 @@ Public Class UDPSenderTests
         End Try
         WaitFor(Function() objTwo.Jobs("TCP job 2").Count = 2)
         Thread.Sleep(500)
-        Assert.Empty(objThree.Lines.Skip(1))
-        Assert.Empty(objFour.Lines.Skip(1))
+        Assert.Empty(objThree.Jobs("TCP"))
+        Assert.Empty(objFour.Jobs("TCP"))
         Assert.Equal(cUDPDataBuffer2.enumStatusTypes.NOTCONNECTED, New cUDPSender.cTCPClientJobs().SendAndWaitReply(m_szAppPath, "127.0.0.9", 11000, {1}, 1, 9, 1, cLog.eLogType.EposComms).Status)
     End Sub
 
