@@ -303,11 +303,12 @@ Public Class cUDPSender
     End Function
 
     ''' <summary>
-    ''' The m_lReplys count is not reset here; only DoRunJob resets it, and only for the init and
-    ''' config-change jobs.
+    ''' Each RunJob starts here, so Replys counts only that run's replies. DoRunJob also resets
+    ''' it for the init and config-change jobs.
     ''' </summary>
     Private Sub ClearReplys()
         m_arrReplys.Clear()
+        m_lReplys = 0
         m_iSameTerminalOnNetwork = 0
         m_iSameLicenceOnNetwork = 0
     End Sub
@@ -729,8 +730,6 @@ Public Class cUDPSender
             Case EposComms.cUDPSender.eIRCJobTypes.eGetTerminals
 
                 szCacheData = m_objThisEcr.TCPSendString()
-                ' m_lReplys is not zeroed for this job or for eGetVLans, so the result also counts
-                ' replies from earlier runs on this instance.
                 If (SendData(m_eJobCode, szCacheData, szIP)) Then
 
                     If ECRRec Is Nothing Then       'Multicast

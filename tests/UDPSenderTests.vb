@@ -61,6 +61,12 @@ Public Class UDPSenderTests
         Assert.Equal(2L, objSender.Replys)
         Assert.Single(objTwo.Jobs("UDP job 7"))
         Assert.Single(objThree.Jobs("UDP job 7"))
+        objTwo.Process.Kill()
+        objThree.Process.Kill()
+        objTwo.Process.WaitForExit()
+        objThree.Process.WaitForExit()
+        Assert.False(objSender.RunJob(Nothing))     'A second run counts only its own replies
+        Assert.Equal(0L, objSender.Replys)
     End Sub
 
     <Fact>
