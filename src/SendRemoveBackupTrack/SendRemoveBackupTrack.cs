@@ -43,38 +43,49 @@ namespace EposComms
                             szFilter = " WHERE EcrNo=" + m_iOnlyForEcrNo;
                         }
 
-                        if (oIRC.Open("Select * From IRC" + szFilter, true))
+                        try
                         {
-                            while (!oIRC.EOF)
+                            if (oIRC.Open("Select * From IRC" + szFilter, true))
                             {
-                                oEcrRec.InitFromIRCDatabase(oIRC);
-                                // Only online IP tills on this till's VLan are contacted, and this
-                                // till itself is always skipped.
-                                if (oEcrRec.Platform == cECRRec.eNumPlatform.IPType && oEcrRec.VLan == cGlobal.gblThisEcr.VLan && oEcrRec.OnLine && oEcrRec.EcrNo != cGlobal.gblThisEcr.EcrNo)
+                                while (!oIRC.EOF)
                                 {
-                                    oComms = new cTCPClient2(m_szAppPath, cGlobal.gblThisEcr);
-                                    // Each till gets up to 16000 for the connect. A till that does
-                                    // not answer is skipped without a retry, and the loop moves on
-                                    // to the next.
-                                    if (oComms.Connect(oEcrRec, 16000))
+                                    oEcrRec.InitFromIRCDatabase(oIRC);
+                                    // Only online IP tills on this till's VLan are contacted, and this
+                                    // till itself is always skipped.
+                                    if (oEcrRec.Platform == cECRRec.eNumPlatform.IPType && oEcrRec.VLan == cGlobal.gblThisEcr.VLan && oEcrRec.OnLine && oEcrRec.EcrNo != cGlobal.gblThisEcr.EcrNo)
                                     {
-                                        oComms.RemoveBackupTrack(m_szFile);
+                                        oComms = new cTCPClient2(m_szAppPath, cGlobal.gblThisEcr);
+                                        try
+                                        {
+                                            // Each till gets up to 16000 for the connect. A till that does
+                                            // not answer is skipped without a retry, and the loop moves on
+                                            // to the next.
+                                            if (oComms.Connect(oEcrRec, 16000))
+                                            {
+                                                oComms.RemoveBackupTrack(m_szFile);
+                                            }
+                                        }
+                                        finally
+                                        {
+                                            // Disconnect is called whether Connect succeeded, failed or threw.
+                                            oComms.Disconnect();
+                                        }
+                                        oComms = null;
                                     }
 
-                                    // Disconnect is called whether or not Connect succeeded.
-                                    oComms.Disconnect();
-                                    oComms = null;
+                                    oIRC.MoveNext();
                                 }
-
-                                oIRC.MoveNext();
                             }
                         }
-
-                        oIRC.Close();
+                        finally
+                        {
+                            oIRC.Close();
+                        }
                     }
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
+                    cLog.Log(m_szAppPath, cLog.eLogType.EposComms, "RemoveBackupTrack failed: " + ex.Message);
                 }
             }
         }
@@ -103,36 +114,47 @@ namespace EposComms
                                 szFilter = " WHERE EcrNo=" + m_iOnlyForEcrNo;
                             }
 
-                            if (oIRC.Open("Select * From IRC" + szFilter, true))
+                            try
                             {
-                                while (!oIRC.EOF)
+                                if (oIRC.Open("Select * From IRC" + szFilter, true))
                                 {
-                                    oEcrRec.InitFromIRCDatabase(oIRC);
-                                    if (oEcrRec.Platform == cECRRec.eNumPlatform.IPType && oEcrRec.VLan == cGlobal.gblThisEcr.VLan && oEcrRec.OnLine && oEcrRec.EcrNo != cGlobal.gblThisEcr.EcrNo)
+                                    while (!oIRC.EOF)
                                     {
-                                        oComms = new cTCPClient2(m_szAppPath, cGlobal.gblThisEcr);
-                                        if (oComms.Connect(oEcrRec, 16000))
+                                        oEcrRec.InitFromIRCDatabase(oIRC);
+                                        if (oEcrRec.Platform == cECRRec.eNumPlatform.IPType && oEcrRec.VLan == cGlobal.gblThisEcr.VLan && oEcrRec.OnLine && oEcrRec.EcrNo != cGlobal.gblThisEcr.EcrNo)
                                         {
-                                            oComms.SendBackupTrack(m_szFile);
+                                            oComms = new cTCPClient2(m_szAppPath, cGlobal.gblThisEcr);
+                                            try
+                                            {
+                                                if (oComms.Connect(oEcrRec, 16000))
+                                                {
+                                                    oComms.SendBackupTrack(m_szFile);
+                                                }
+                                            }
+                                            finally
+                                            {
+                                                oComms.Disconnect();
+                                            }
+                                            oComms = null;
                                         }
 
-                                        oComms.Disconnect();
-                                        oComms = null;
+                                        oIRC.MoveNext();
                                     }
-
-                                    oIRC.MoveNext();
                                 }
                             }
-
-                            oIRC.Close();
+                            finally
+                            {
+                                oIRC.Close();
+                            }
 
                             // CleanUp
                             cUtilities.DeleteFile(szBkpTrackFile);
                         }
                     }
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
+                    cLog.Log(m_szAppPath, cLog.eLogType.EposComms, "SendBackupTrack failed: " + ex.Message);
                 }
             }
         }
@@ -228,44 +250,54 @@ namespace EposComms
                                 if (oTrackingMasterList.Count > 0)
                                 {
                                     var szFilter = m_iOnlyForEcrNo > 0L ? " WHERE EcrNo=" + m_iOnlyForEcrNo : string.Empty;
-                                    if (oIRC.Open("Select * From IRC" + szFilter, true))
+                                    try
                                     {
-                                        while (!oIRC.EOF)
+                                        if (oIRC.Open("Select * From IRC" + szFilter, true))
                                         {
-                                            oEcrRec.InitFromIRCDatabase(oIRC);
-                                            if (oEcrRec.Platform == cECRRec.eNumPlatform.IPType && oEcrRec.VLan == ThisEcr.VLan && oEcrRec.OnLine && oEcrRec.EcrNo != ThisEcr.EcrNo)
+                                            while (!oIRC.EOF)
                                             {
-                                                oComms = new cTCPClient2(m_szAppPath, ThisEcr);
-                                                // Each till is first told to remove all its backup
-                                                // tracks, with a 30 limit, before the full set is
-                                                // sent. If that job does not return Success, that
-                                                // till is sent nothing and keeps its old set.
-                                                if (oComms.Connect(oEcrRec, 16000) && oComms.InitJob(cTCPServer2.IRCJobTypes.RemoveAllBackupTracks, string.Empty, 30).Status == cTCPServer2.IRCStatuses.Success)
+                                                oEcrRec.InitFromIRCDatabase(oIRC);
+                                                if (oEcrRec.Platform == cECRRec.eNumPlatform.IPType && oEcrRec.VLan == ThisEcr.VLan && oEcrRec.OnLine && oEcrRec.EcrNo != ThisEcr.EcrNo)
                                                 {
-                                                    foreach (var szBkpTrackAsObject in oTrackingMasterList)
+                                                    oComms = new cTCPClient2(m_szAppPath, ThisEcr);
+                                                    try
                                                     {
-                                                        // Return the next file name in the list:
-                                                        var szBkpTrackFileName = (string)szBkpTrackAsObject;
-                                                        var szBkpTrackPath = m_szAppPath + @"BackupToSend\" + szBkpTrackFileName + ".Bin";
-                                                        // The file is checked again before each send,
-                                                        // because the copies are shared with other tills in
-                                                        // the same run.
-                                                        if (File.Exists(szBkpTrackPath))
+                                                        // Each till is first told to remove all its backup
+                                                        // tracks, with a 30 limit, before the full set is
+                                                        // sent. If that job does not return Success, that
+                                                        // till is sent nothing and keeps its old set.
+                                                        if (oComms.Connect(oEcrRec, 16000) && oComms.InitJob(cTCPServer2.IRCJobTypes.RemoveAllBackupTracks, string.Empty, 30).Status == cTCPServer2.IRCStatuses.Success)
                                                         {
-                                                            oComms.SendBackupTrack(szBkpTrackFileName);
+                                                            foreach (var szBkpTrackAsObject in oTrackingMasterList)
+                                                            {
+                                                                // Return the next file name in the list:
+                                                                var szBkpTrackFileName = (string)szBkpTrackAsObject;
+                                                                var szBkpTrackPath = m_szAppPath + @"BackupToSend\" + szBkpTrackFileName + ".Bin";
+                                                                // The file is checked again before each send,
+                                                                // because the copies are shared with other tills in
+                                                                // the same run.
+                                                                if (File.Exists(szBkpTrackPath))
+                                                                {
+                                                                    oComms.SendBackupTrack(szBkpTrackFileName);
+                                                                }
+                                                            }
                                                         }
                                                     }
+                                                    finally
+                                                    {
+                                                        oComms.Disconnect();
+                                                    }
+                                                    oComms = null;
                                                 }
 
-                                                oComms.Disconnect();
-                                                oComms = null;
+                                                oIRC.MoveNext();
                                             }
-
-                                            oIRC.MoveNext();
                                         }
                                     }
-
-                                    oIRC.Close();
+                                    finally
+                                    {
+                                        oIRC.Close();
+                                    }
                                     // *           5. CleanUp
                                     // *            For each backup TrackMaster bin file, delete it from the Master EPOS after all EPOS Terminals have been sent a copy
 
@@ -288,70 +320,82 @@ namespace EposComms
                                     // The query can return more than one master row, for example
                                     // an offline one. Only the first online master reached on this
                                     // VLan is used.
-                                    if (oIRC.Open("Select * From IRC Where IsMaster=1", true))
+                                    try
                                     {
-                                        // Just in case we only find an offline Master:
-                                        while (!oIRC.EOF)
+                                        if (oIRC.Open("Select * From IRC Where IsMaster=1", true))
                                         {
-                                            // Once one master has answered, the remaining master
-                                            // rows are read but ignored.
-                                            if (!bResynced)
+                                            // Just in case we only find an offline Master:
+                                            while (!oIRC.EOF)
                                             {
-                                                oEcrRec.InitFromIRCDatabase(oIRC);
-                                                if (oEcrRec.Platform == cECRRec.eNumPlatform.IPType && oEcrRec.VLan == ThisEcr.VLan && oEcrRec.OnLine && oEcrRec.EcrNo != ThisEcr.EcrNo)
+                                                // Once one master has answered, the remaining master
+                                                // rows are read but ignored.
+                                                if (!bResynced)
                                                 {
-                                                    oComms = new cTCPClient2(m_szAppPath, ThisEcr);
-                                                    if (oComms.Connect(oEcrRec, 16000))
+                                                    oEcrRec.InitFromIRCDatabase(oIRC);
+                                                    if (oEcrRec.Platform == cECRRec.eNumPlatform.IPType && oEcrRec.VLan == ThisEcr.VLan && oEcrRec.OnLine && oEcrRec.EcrNo != ThisEcr.EcrNo)
                                                     {
-                                                        // (1) Delete all backup tracks
-                                                        oTrackMaster.DeleteBackupTracks(m_szAppPath);
-                                                        // (2) Resync
-                                                        var objcol = oComms.GetMasterTracksList();
-                                                        if (objcol is not null)
+                                                        oComms = new cTCPClient2(m_szAppPath, ThisEcr);
+                                                        try
                                                         {
-                                                            foreach (cTrackMasterRec oTrackMasterRec in objcol)
+                                                            if (oComms.Connect(oEcrRec, 16000))
                                                             {
-                                                                // Null entries in the master's list are skipped.
-                                                                if (oTrackMasterRec is null)
+                                                                // (1) Delete all backup tracks
+                                                                oTrackMaster.DeleteBackupTracks(m_szAppPath);
+                                                                // (2) Resync
+                                                                var objcol = oComms.GetMasterTracksList();
+                                                                if (objcol is not null)
                                                                 {
-                                                                    continue;
+                                                                    foreach (cTrackMasterRec oTrackMasterRec in objcol)
+                                                                    {
+                                                                        // Null entries in the master's list are skipped.
+                                                                        if (oTrackMasterRec is null)
+                                                                        {
+                                                                            continue;
+                                                                        }
+
+                                                                        var szBackupTrackPath = m_szAppPath + @"TrackMasterBackup\" + oTrackMasterRec.m_szFileName + ".Bin";
+                                                                        // The file name comes from the master. The path is
+                                                                        // used only if it resolves inside TrackMasterBackup.
+                                                                        // For example, a name of "..\x" resolves to the
+                                                                        // application folder and is rejected before any
+                                                                        // download.
+                                                                        if (IsInsideFolder(m_szAppPath + @"TrackMasterBackup\", szBackupTrackPath) && oComms.GetMasterTrackFile(oTrackMasterRec.m_szFileName, szBackupTrackPath))
+                                                                        {
+                                                                            oTrackMaster.AddBackupTrack(szBackupTrackPath);
+                                                                        }
+                                                                    }
                                                                 }
 
-                                                                var szBackupTrackPath = m_szAppPath + @"TrackMasterBackup\" + oTrackMasterRec.m_szFileName + ".Bin";
-                                                                // The file name comes from the master. The path is
-                                                                // used only if it resolves inside TrackMasterBackup.
-                                                                // For example, a name of "..\x" resolves to the
-                                                                // application folder and is rejected before any
-                                                                // download.
-                                                                if (IsInsideFolder(m_szAppPath + @"TrackMasterBackup\", szBackupTrackPath) && oComms.GetMasterTrackFile(oTrackMasterRec.m_szFileName, szBackupTrackPath))
-                                                                {
-                                                                    oTrackMaster.AddBackupTrack(szBackupTrackPath);
-                                                                }
+                                                                // This is set after a successful connect even if the
+                                                                // list is null or some downloads failed, so no other
+                                                                // master row is tried.
+                                                                bResynced = true;
                                                             }
                                                         }
-
-                                                        // This is set after a successful connect even if the
-                                                        // list is null or some downloads failed, so no other
-                                                        // master row is tried.
-                                                        bResynced = true;
+                                                        finally
+                                                        {
+                                                            oComms.Disconnect();
+                                                        }
                                                     }
-
-                                                    oComms.Disconnect();
                                                 }
-                                            }
 
-                                            oIRC.MoveNext();
+                                                oIRC.MoveNext();
+                                            }
                                         }
                                     }
-
-                                    oIRC.Close();
+                                    finally
+                                    {
+                                        oIRC.Close();
+                                    }
                                 }
                             }
                         }
                     }
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
+                    // A resync stopped here may have left this till's backups deleted or half sent.
+                    cLog.Log(m_szAppPath, cLog.eLogType.EposComms, "ReSync failed: " + ex.Message);
                 }
             }
         }
