@@ -21,10 +21,10 @@ Public Class cUDPSender
     Private m_iPort As Integer
     Private m_iBindPort As Integer
     Private m_eJobCode As eIRCJobTypes  'What type of Ecr job is being set.
-    Private m_Encrp As IPEndPoint     'Enderpoint of the ECR that is being talked to.
+    Private m_objEcrEndPoint As IPEndPoint     'Enderpoint of the ECR that is being talked to.
     Private m_szData As String   'Data for the message
     Private m_objThisEcr As cECRRec     'The ecr that is being sent from.
-    Private m_objNoLanEcr As cECRRec = Nothing     'The ecr that is being sent from.
+    Private m_objVLanEcr As cECRRec = Nothing     'This ecr with the VLan given to RunJob(ECRRec, iVlan).
     Private m_lReplys As Long           'Var to store how many replys have been been recieved back
     Private m_bDontBroadcastUDP As Boolean      'Do we want to send the UDP there will be TCP sent to terminals instead
     Private m_szAppPath As String = String.Empty
@@ -155,7 +155,7 @@ Public Class cUDPSender
         'Create the buffer to send the data
         Dim arrSendBuff() As Byte
         Try
-            m_Encrp = New IPEndPoint(IPAddress.Parse(szIP), m_iPort)
+            m_objEcrEndPoint = New IPEndPoint(IPAddress.Parse(szIP), m_iPort)
         Catch ex As Exception
             TransmitSales = False
             Exit Function
@@ -169,7 +169,7 @@ Public Class cUDPSender
         ' failure.
         Do While lTotalSent < arrSendBuff.Length        'Go through sending the bytes (This shouldnt be inside the file lock though as there may be data that is locked as well !)
             Try
-                lSent = m_objSocket.SendTo(arrSendBuff, 0, arrSendBuff.Length, System.Net.Sockets.SocketFlags.None, m_Encrp)
+                lSent = m_objSocket.SendTo(arrSendBuff, 0, arrSendBuff.Length, System.Net.Sockets.SocketFlags.None, m_objEcrEndPoint)
             Catch ex As Exception
                 lSent = 0
             End Try
@@ -200,7 +200,7 @@ Public Class cUDPSender
         Dim arrDataBuff() As Byte
         Dim arrSendBuff() As Byte
         Try
-            m_Encrp = New IPEndPoint(IPAddress.Parse(szIP), m_iPort)
+            m_objEcrEndPoint = New IPEndPoint(IPAddress.Parse(szIP), m_iPort)
         Catch ex As Exception
             DataTransmit = False
             Exit Function
@@ -209,8 +209,8 @@ Public Class cUDPSender
 
         arrDataBuff = cTCPServer2.ConvertStringToByteArray(szData)
         ' After RunJob(ECRRec, iVlan) the header carries that VLAN instead of this ECR's.
-        If m_objNoLanEcr IsNot Nothing Then
-            arrSendBuff = CreateSendBuff(m_objNoLanEcr, arrDataBuff, eJobCode)		'Buff to send
+        If m_objVLanEcr IsNot Nothing Then
+            arrSendBuff = CreateSendBuff(m_objVLanEcr, arrDataBuff, eJobCode)		'Buff to send
         Else
             arrSendBuff = CreateSendBuff(m_objThisEcr, arrDataBuff, eJobCode)		'Buff to send
         End If
@@ -221,7 +221,7 @@ Public Class cUDPSender
         ' fails.
         Do While lTotalSent < arrSendBuff.Length        'Go through sending the bytes (This shouldnt be inside the file lock though as there may be data that is locked as well !)
             Try
-                lSent = m_objSocket.SendTo(arrSendBuff, 0, arrSendBuff.Length, System.Net.Sockets.SocketFlags.None, m_Encrp)
+                lSent = m_objSocket.SendTo(arrSendBuff, 0, arrSendBuff.Length, System.Net.Sockets.SocketFlags.None, m_objEcrEndPoint)
             Catch ex As Exception
                 lSent = 0
             End Try
@@ -279,9 +279,9 @@ Public Class cUDPSender
                 Dim objHash As Hashtable = objIRCFile.GetCache(True)
                 Dim objEntry As DictionaryEntry
                 If objHash IsNot Nothing Then
-                    Dim enum2 As IDictionaryEnumerator = objHash.GetEnumerator
-                    Do While enum2.MoveNext
-                        objEntry = enum2.Current
+                    Dim objEnumerator As IDictionaryEnumerator = objHash.GetEnumerator
+                    Do While objEnumerator.MoveNext
+                        objEntry = objEnumerator.Current
                         'Now pass the subroutine the hashcode stuff and recache
                         Dim ecrDest As cECRRec = objEntry.Value
                         Dim bSend As Boolean = False
@@ -479,7 +479,7 @@ Public Class cUDPSender
         If m_objThisEcr IsNot Nothing Then
             Dim objNew As cECRRec = m_objThisEcr.CreateCopy
             objNew.VLan = iVlan
-            m_objNoLanEcr = objNew
+            m_objVLanEcr = objNew
         End If
 
         Return RunJob(objNewECRRec)
@@ -521,9 +521,9 @@ Public Class cUDPSender
                 If objHash IsNot Nothing AndAlso objHash.Count > 0 Then
                     Dim objEntry As DictionaryEntry
                     Dim ecrDest As cECRRec
-                    Dim enum2 As IDictionaryEnumerator = objHash.GetEnumerator
-                    Do While enum2.MoveNext
-                        objEntry = enum2.Current
+                    Dim objEnumerator As IDictionaryEnumerator = objHash.GetEnumerator
+                    Do While objEnumerator.MoveNext
+                        objEntry = objEnumerator.Current
                         'Now pass the subroutine the hashcode stuff and recache
                         ecrDest = objEntry.Value
                         If ecrDest IsNot Nothing Then
@@ -574,9 +574,9 @@ Public Class cUDPSender
                         If objHash IsNot Nothing AndAlso objHash.Count > 0 Then
                             Dim objEntry As DictionaryEntry
                             Dim ecrDest As cECRRec
-                            Dim enum2 As IDictionaryEnumerator = objHash.GetEnumerator
-                            Do While enum2.MoveNext
-                                objEntry = enum2.Current
+                            Dim objEnumerator As IDictionaryEnumerator = objHash.GetEnumerator
+                            Do While objEnumerator.MoveNext
+                                objEntry = objEnumerator.Current
                                 'Now pass the subroutine the hashcode stuff and recache
                                 ecrDest = objEntry.Value
                                 If ecrDest IsNot Nothing Then
@@ -638,15 +638,15 @@ Public Class cUDPSender
         Select Case m_eJobCode
             Case EposComms.cUDPSender.eIRCJobTypes.eFindTerminal
                 m_objFoundTerminal = Nothing
-                Dim LT As Long = 0
+                Dim lEcrNo As Long = 0
                 Try
-                    LT = CLng(m_szData)
+                    lEcrNo = CLng(m_szData)
                 Catch ex As Exception
 
                 End Try
                 ' m_szData must parse to a positive ECR number; anything else returns False
                 ' without sending.
-                If LT > 0 Then
+                If lEcrNo > 0 Then
                     If Me.SendData(m_eJobCode, m_szData, szIP) = True Then
                         m_objJobResponse = GetReply(2)
                         If m_objJobResponse IsNot Nothing Then
@@ -655,7 +655,7 @@ Public Class cUDPSender
                                 objRec.DecodePacket(m_objJobResponse.DataArray)
                                 ' Only a reply decoding to the requested ECR number counts as
                                 ' found; FoundTerminal stays Nothing otherwise.
-                                If objRec.EcrNo = LT Then
+                                If objRec.EcrNo = lEcrNo Then
                                     Me.m_objFoundTerminal = objRec
                                     Return True
                                 End If
@@ -995,10 +995,10 @@ Public Class cUDPSender
                 Dim lActual As Integer
                 Try
                     ' On a datagram socket Available counts all queued bytes, but ReceiveFrom
-                    ' returns just one datagram, hence the trim to lActual below. m_Encrp is
+                    ' returns just one datagram, hence the trim to lActual below. m_objEcrEndPoint is
                     ' overwritten with the sender's endpoint, which is where IPAddress and the
                     ' event's endpoint come from.
-                    lActual = Me.m_objSocket.ReceiveFrom(sBuff, 0, sBuff.Length, SocketFlags.None, m_Encrp)
+                    lActual = Me.m_objSocket.ReceiveFrom(sBuff, 0, sBuff.Length, SocketFlags.None, m_objEcrEndPoint)
                 Catch ex As SocketException
                     lActual = 0
                 End Try
@@ -1009,7 +1009,7 @@ Public Class cUDPSender
                     objDataBuffer = New cUDPDataBuffer2
                     objDataBuffer.Reset()
                     objDataBuffer.AddData(sBuff)
-                    objDataBuffer.IPAddress = m_Encrp.Address.ToString
+                    objDataBuffer.IPAddress = m_objEcrEndPoint.Address.ToString
                     If objDataBuffer.PacketComplete Then
                         'Work out if it is the same VLan as the one sending this.....
                         bFound = False
@@ -1067,7 +1067,7 @@ Public Class cUDPSender
                                 lReplys += 1
                                 m_arrReplys.Add(objDataBuffer)      'Add the data buffer
                             End If
-                            RaiseEvent DataRecieved(Me, New UDPSenderEventArgs(Me.m_Encrp, objDataBuffer))
+                            RaiseEvent DataRecieved(Me, New UDPSenderEventArgs(Me.m_objEcrEndPoint, objDataBuffer))
                         End If
                     End If
                 End If
@@ -1164,14 +1164,14 @@ Public Class cUDPSender
                 End If
                 ReDim sBuff(Me.Available - 1)      'get a block of the record
                 Try
-                    iActual = Me.m_objSocket.ReceiveFrom(sBuff, 0, sBuff.Length, SocketFlags.None, m_Encrp)       'Read from the socket
+                    iActual = Me.m_objSocket.ReceiveFrom(sBuff, 0, sBuff.Length, SocketFlags.None, m_objEcrEndPoint)       'Read from the socket
                 Catch ex As SocketException
                     iActual = 0
                 End Try
 
                 If iActual > 0 Then
                     ReDim Preserve sBuff(iActual - 1)
-                    objReply.IPAddress = m_Encrp.Address.ToString
+                    objReply.IPAddress = m_objEcrEndPoint.Address.ToString
                     objReply.AddData(sBuff)
                 End If
             Loop Until objReply.PacketComplete
@@ -1191,16 +1191,16 @@ Public Class cUDPSender
                 Return False
             End If
             Try
-                m_Encrp = New IPEndPoint(IPAddress.Parse(szIP), m_iPort)
+                m_objEcrEndPoint = New IPEndPoint(IPAddress.Parse(szIP), m_iPort)
             Catch ex As Exception
-                m_Encrp = Nothing
+                m_objEcrEndPoint = Nothing
                 Return False
             End Try
             ' A datagram goes whole or not at all; a throw or zero-byte send ends the loop as a
             ' failure.
             Do While iTotalSent < sBuff.Length        'Go through sending the bytes (This shouldnt be inside the file lock though as there may be data that is locked as well !)
                 Try
-                    iSent = m_objSocket.SendTo(sBuff, 0, sBuff.Length, System.Net.Sockets.SocketFlags.None, m_Encrp)
+                    iSent = m_objSocket.SendTo(sBuff, 0, sBuff.Length, System.Net.Sockets.SocketFlags.None, m_objEcrEndPoint)
                 Catch ex As Exception
                     iSent = 0
                 End Try
@@ -1298,7 +1298,7 @@ Public Class cUDPSender
         Private m_eLogType As cLog.eLogType
         Private m_iTillNo As Integer
         Private m_iRetrys As Integer = 1
-        Private m_Encrp As IPEndPoint     'Enderpoint of the ECR that is being talked to.
+        Private m_objEcrEndPoint As IPEndPoint     'Enderpoint of the ECR that is being talked to.
         Public m_iPort As Integer
         Public m_arrData() As Byte
         Public m_bSent As Boolean = False
@@ -1351,7 +1351,7 @@ Public Class cUDPSender
                     Exit Do
                 End If
                 ReDim sBuff(Me.m_objTCPClient.Available - 1)      'get a block of the record
-                iActual = Me.m_objTCPClient.RecieveFrom(sBuff, 0, sBuff.Length, SocketFlags.None, m_Encrp)       'Read from the socket
+                iActual = Me.m_objTCPClient.RecieveFrom(sBuff, 0, sBuff.Length, SocketFlags.None, m_objEcrEndPoint)       'Read from the socket
                 If iActual > 0 Then
                     ReDim Preserve sBuff(iActual - 1)
                     objReply.IPAddress = m_objTCPClient.ConnectedIP
@@ -1368,9 +1368,9 @@ Public Class cUDPSender
             m_iTillNo = iTillNo
             m_iRetrys = iRetrys
             Try
-                m_Encrp = New IPEndPoint(IPAddress.Parse(szToIP), iPortNo)
+                m_objEcrEndPoint = New IPEndPoint(IPAddress.Parse(szToIP), iPortNo)
             Catch ex As Exception
-                m_Encrp = Nothing
+                m_objEcrEndPoint = Nothing
             End Try
             If m_iRetrys < 1 Then m_iRetrys = 1
             m_objTCPClient = New cSocket With {.TimeOutSeconds = iTimeOut}
