@@ -477,9 +477,8 @@ Public Class cUDPSender
             objNewECRRec.VLan = iVlan
         End If
         If m_objThisEcr IsNot Nothing Then
-            Dim objNew As cECRRec = m_objThisEcr.CreateCopy
-            objNew.VLan = iVlan
-            m_objVLanEcr = objNew
+            m_objVLanEcr = m_objThisEcr.CreateCopy
+            m_objVLanEcr.VLan = iVlan
         End If
 
         Return RunJob(objNewECRRec)
@@ -850,7 +849,7 @@ Public Class cUDPSender
                 If SendData(m_eJobCode, m_szData, szIP) Then
                     ' These jobs wait up to 6 seconds for one reply and succeed only on Status OK.
                     ' A timeout gives False, and the reply stays in JobResponse.
-                    m_objJobResponse = GetReply(6)
+                    m_objJobResponse = GetReply(TIMEOUT_SECONDS)
                     If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
                         Return True
                     End If
@@ -861,7 +860,7 @@ Public Class cUDPSender
 
             Case eIRCJobTypes.eSetSessionNo
                 If SendData(m_eJobCode, m_szData, szIP) Then
-                    m_objJobResponse = GetReply(6)
+                    m_objJobResponse = GetReply(TIMEOUT_SECONDS)
                     If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
                         Return True
                     End If
@@ -872,7 +871,7 @@ Public Class cUDPSender
 
             Case eIRCJobTypes.eSendMessage
                 If SendData(m_eJobCode, m_szData, szIP) Then
-                    m_objJobResponse = GetReply(6)
+                    m_objJobResponse = GetReply(TIMEOUT_SECONDS)
                     If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
                         Return True
                     End If
@@ -883,7 +882,7 @@ Public Class cUDPSender
 
             Case eIRCJobTypes.eReadBioTemplates      'All other Data is just send to the specified ECR
                 If SendData(m_eJobCode, m_szData, szIP) Then
-                    m_objJobResponse = GetReply(6)
+                    m_objJobResponse = GetReply(TIMEOUT_SECONDS)
                     If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
                         Return True
                     End If
@@ -894,7 +893,7 @@ Public Class cUDPSender
 
             Case eIRCJobTypes.eReadBackgroundImages      'All other Data is just send to the specified ECR
                 If SendData(m_eJobCode, m_szData, szIP) Then
-                    m_objJobResponse = GetReply(6)
+                    m_objJobResponse = GetReply(TIMEOUT_SECONDS)
                     If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
                         Return True
                     End If
@@ -906,7 +905,7 @@ Public Class cUDPSender
 
             Case eIRCJobTypes.eRemoteLogoffClerk      'All other Data is just send to the specified ECR
                 If SendData(m_eJobCode, m_szData, szIP) Then
-                    m_objJobResponse = GetReply(6)
+                    m_objJobResponse = GetReply(TIMEOUT_SECONDS)
                     If m_objJobResponse.Status = cUDPDataBuffer2.enumStatusTypes.OK Then
                         Return True
                     End If
@@ -1256,7 +1255,7 @@ Public Class cUDPSender
             End Try
             If m_iBindPort > 0 Then
                 Try
-                    Me.m_objSocket.Bind(New IPEndPoint(IPAddress.Any, CInt(m_iBindPort)))
+                    Me.m_objSocket.Bind(New IPEndPoint(IPAddress.Any, m_iBindPort))
                 Catch ex As Exception
 
                 End Try
@@ -1397,8 +1396,8 @@ Public Class cUDPSender
                 cLog.Log(m_szAppPath, m_eLogType, "Failed To Connect to: " & m_szTOIP & " Port: " & m_iPort & " To Send PLU Stocks Try: " & i)
             Next
             If m_bSent Then
-                ' The reply wait is fixed at 6 seconds, whatever iTimeOut was passed.
-                SendAndWaitReply = GetReply(6)
+                ' The reply wait is fixed at TIMEOUT_SECONDS, whatever iTimeOut was passed.
+                SendAndWaitReply = GetReply(TIMEOUT_SECONDS)
             Else
                 SendAndWaitReply = New cUDPDataBuffer2
                 ' Never returns Nothing: a failed send gives Status NOTCONNECTED.
@@ -1515,16 +1514,14 @@ Public Class cUDPSender
     ''' 7&lt;2&gt;1&lt;2&gt;AB&lt;2&gt;0&lt;2&gt;0&lt;2&gt;0, where &lt;2&gt; stands for Chr(2).
     ''' </summary>
     Public Shared Function FormatIRCSetClerkDeviceData(lClerk As Long, iMethod As Integer, szData As String, iTerminalRestriction As Integer, lLocationRestriction As Long, iPaymentRestrict As Integer) As String
-        Dim l As String = String.Empty & lClerk.ToString & Chr(2) & iMethod.ToString & Chr(2) & szData & Chr(2) & iTerminalRestriction.ToString & Chr(2) & lLocationRestriction.ToString & Chr(2) & iPaymentRestrict.ToString
-        Return l
+        Return lClerk.ToString & Chr(2) & iMethod.ToString & Chr(2) & szData & Chr(2) & iTerminalRestriction.ToString & Chr(2) & lLocationRestriction.ToString & Chr(2) & iPaymentRestrict.ToString
     End Function
 
     ''' <summary>
     ''' Five fields joined by Chr(2) in this fixed order, with no separator after the last.
     ''' </summary>
     Public Shared Function FormatSetClerkSettings(lSelectedClerk As Long, iOnlyAllowedOnEcr As Integer, iCashDrawer As Integer, lOnlyAllowedOnPosLocation As Long, iPaymentOnlyOnECR As Integer) As String
-        Dim l As String = String.Empty & lSelectedClerk & Chr(2) & iOnlyAllowedOnEcr & Chr(2) & iCashDrawer & Chr(2) & lOnlyAllowedOnPosLocation & Chr(2) & iPaymentOnlyOnECR
-        Return l
+        Return lSelectedClerk & Chr(2) & iOnlyAllowedOnEcr & Chr(2) & iCashDrawer & Chr(2) & lOnlyAllowedOnPosLocation & Chr(2) & iPaymentOnlyOnECR
     End Function
 
     ''' <summary>
