@@ -91,7 +91,7 @@ namespace EposComms
         }
 
 
-        private void SendbackupTrack()
+        private void SendBackupTrack()
         {
             lock (m_BackupSendLock)
             {
@@ -181,7 +181,6 @@ namespace EposComms
                     oTheConfig.Close();
                     if (ThisEcr is not null)
                     {
-                        ok = true;
                         // A resync aimed only at this till itself is skipped.
                         if (m_iOnlyForEcrNo > 0L && m_iOnlyForEcrNo == ThisEcr.EcrNo)
                         {
@@ -217,17 +216,7 @@ namespace EposComms
                                         if (szFileName.Length > 0)
                                         {
                                             var szBkpTrackFile = m_szAppPath + @"BackupToSend\" + szFileName + ".Bin";
-                                            bool copyfilename;
-                                            if (File.Exists(m_szAppPath + @"TrackMaster\" + szFileName + ".Bin"))
-                                            {
-                                                copyfilename = cUtilities.CopyFile(m_szAppPath + @"TrackMaster\" + szFileName + ".Bin", szBkpTrackFile);
-                                            }
-                                            else
-                                            {
-                                                copyfilename = false;
-                                            }
-
-                                            if (copyfilename)
+                                            if (File.Exists(m_szAppPath + @"TrackMaster\" + szFileName + ".Bin") && cUtilities.CopyFile(m_szAppPath + @"TrackMaster\" + szFileName + ".Bin", szBkpTrackFile))
                                             {
                                                 // The list holds only names whose copy succeeded, so
                                                 // each name has a file in BackupToSend.
@@ -268,10 +257,8 @@ namespace EposComms
                                                         // till is sent nothing and keeps its old set.
                                                         if (oComms.Connect(oEcrRec, 16000) && oComms.InitJob(cTCPServer2.IRCJobTypes.RemoveAllBackupTracks, string.Empty, 30).Status == cTCPServer2.IRCStatuses.Success)
                                                         {
-                                                            foreach (var szBkpTrackAsObject in oTrackingMasterList)
+                                                            foreach (string szBkpTrackFileName in oTrackingMasterList)
                                                             {
-                                                                // Return the next file name in the list:
-                                                                var szBkpTrackFileName = (string)szBkpTrackAsObject;
                                                                 var szBkpTrackPath = m_szAppPath + @"BackupToSend\" + szBkpTrackFileName + ".Bin";
                                                                 // The file is checked again before each send,
                                                                 // because the copies are shared with other tills in
@@ -301,9 +288,8 @@ namespace EposComms
                                     // *           5. CleanUp
                                     // *            For each backup TrackMaster bin file, delete it from the Master EPOS after all EPOS Terminals have been sent a copy
 
-                                    foreach (var szBkpTrackAsObject in oTrackingMasterList)
+                                    foreach (string szBkpTrackFileName in oTrackingMasterList)
                                     {
-                                        var szBkpTrackFileName = (string)szBkpTrackAsObject;
                                         var szBkpTrackPath = m_szAppPath + @"BackupToSend\" + szBkpTrackFileName + ".Bin";
                                         cUtilities.DeleteFile(szBkpTrackPath);
                                     }
@@ -425,7 +411,7 @@ namespace EposComms
         /// </summary>
         public void StartSendBackupTrack()
         {
-            var oTask = new Thread(SendbackupTrack)
+            var oTask = new Thread(SendBackupTrack)
             {
                 Name = "StartSendBackupTrack",
                 Priority = ThreadPriority.BelowNormal
@@ -486,8 +472,8 @@ namespace EposComms
         public SendRemoveBackupTrack(string szAppPath, string szFile, long iOnlyForEcr)
         {
             m_szAppPath = szAppPath;
-            this.m_szFile = szFile;
-            this.m_iOnlyForEcrNo = iOnlyForEcr;
+            m_szFile = szFile;
+            m_iOnlyForEcrNo = iOnlyForEcr;
         }
     }
 }
