@@ -230,11 +230,11 @@ Public Class cUDPSender
         Loop
         If lTotalSent >= arrSendBuff.Length Then        'We've send all of the data
             ' The log line holds the full data text.
-            cLog.Log(Me.m_szAppPath, m_eLogType, "DataTransmit To: " & szIP & " DATA: " & szData & " JOB: " & CByte(eJobCode) & " OK")
+            cLog.Log(Me.m_szAppPath, m_eLogType, "DataTransmit To: " & szIP & " DATA: " & szData & " JOB: " & eJobCode & " OK")
             DataTransmit = True
             Exit Function
         Else
-            cLog.Log(Me.m_szAppPath, m_eLogType, "DataTransmit To: " & szIP & " DATA: " & szData & " JOB: " & CByte(eJobCode) & " FAIL")
+            cLog.Log(Me.m_szAppPath, m_eLogType, "DataTransmit To: " & szIP & " DATA: " & szData & " JOB: " & eJobCode & " FAIL")
             DataTransmit = False
         End If
         'End of Sub
@@ -359,7 +359,7 @@ Public Class cUDPSender
             ' FormatSetPLUStockData output on one log line. m_szData must not be Nothing here.
             Dim szLogData As String = m_szData.Replace(vbLf, "||")
 
-            cLog.Log(m_szAppPath, m_eLogType, "In DoProcessTCP JOB: " & CByte(m_eJobCode) & " Data: " & szLogData)
+            cLog.Log(m_szAppPath, m_eLogType, "In DoProcessTCP JOB: " & m_eJobCode & " Data: " & szLogData)
 
             If m_objTCPToEcr Is Nothing Then       'Do it for all the Ecrs on the same location as this one.
                 'Do each terminal off a new call
